@@ -1,0 +1,64 @@
+''' <summary>
+''' Each test starts SQL Server's stand-in on a fresh SQLite file with src/schema.sql and its own rows,
+''' points ABD's setting at it and calls a new RangoComprobante as a front end would.
+''' </summary>
+Public Class RangoComprobanteTests
+    Private Shared Function Nueva(filas As String) As RangoComprobante
+        Dim archivo = Path.GetTempFileName(), datos = archivo & ".sql"
+        File.WriteAllText(datos, filas)
+        Dim puerto = New Server(archivo, "schema.sql", datos).Start(0)
+        ABD.Conexion = "Data Source=127.0.0.1," & puerto & ";User ID=prueba;Password=prueba"
+        Return New RangoComprobante()
+    End Function
+
+    ''' <summary>Reads the database through the same client, for the checks.</summary>
+    Private Shared Function Leer(sql As String) As DataTable
+        Dim dt As New DataTable
+        Call New SqlDataAdapter(sql, ABD.Conexion).Fill(dt)
+        Return dt
+    End Function
+
+    ''' <summary>The rows as text: values joined by | and rows by ;.</summary>
+    Private Shared Function Filas(dt As DataTable) As String
+        Return String.Join(";", dt.Rows.Cast(Of DataRow).Select(Function(f) String.Join("|", f.ItemArray)))
+    End Function
+
+    <Fact>
+    Public Sub Insertar_RegistraLaPcYRechazaLaIpRepetida()
+        Dim r = Nueva("")
+        Assert.True(r.Insertar("192.0.2.1", "Caja", "PC1", 7, 1, 3))
+        Assert.True(r.Insertar("192.0.2.2", Nothing, Nothing, 7, 1, 3))
+        Assert.False(r.Insertar("192.0.2.1", "Otra", "PC9", 8, 1, 4))
+        Dim dt = Leer("SELECT IP, NOMBRE, DESCRIPCION, CODUSUARIO, CODSUCURSAL FROM PC WHERE CODEMPRESA = 1 ORDER BY IP")
+        Assert.Equal("192.0.2.1|PC1|Caja|7|3;192.0.2.2|||7|3", Filas(dt))
+        Assert.Equal(0, Leer("SELECT IP FROM PC WHERE FECGRA IS NULL OR NOMBRE IS NULL OR DESCRIPCION IS NULL").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub Eliminar_BorraSoloLaPcDeLaEmpresa()
+        Dim r = Nueva("INSERT INTO PC (CODEMPRESA, IP) VALUES (1, '192.0.2.1'), (2, '192.0.2.1'), (1, '192.0.2.2');")
+        Assert.True(r.Eliminar("192.0.2.1", 1))
+        Assert.Equal("1|192.0.2.2;2|192.0.2.1", Filas(Leer("SELECT CODEMPRESA, IP FROM PC ORDER BY CODEMPRESA")))
+    End Sub
+
+    <Fact>
+    Public Sub Modificar_CambiaLaPcDeLaEmpresa()
+        Dim r = Nueva("INSERT INTO PC VALUES (1, '192.0.2.1', 7, 1, 'PC1', 'Caja', NULL), (2, '192.0.2.1', 7, 1, 'PC1', 'Caja', NULL);")
+        Assert.True(r.Modificar("192.0.2.1", "PC2", "Deposito", 8, 1, 2))
+        Dim dt = Leer("SELECT CODEMPRESA, NOMBRE, DESCRIPCION, CODUSUARIO, CODSUCURSAL FROM PC ORDER BY CODEMPRESA")
+        Assert.Equal("1|PC2|Deposito|8|2;2|PC1|Caja|7|1", Filas(dt))
+    End Sub
+
+    <Fact>
+    Public Sub DsRecorrerCodigo_ListaLasPcPorSucursalEIp()
+        Dim r = Nueva("INSERT INTO PC (CODEMPRESA, CODSUCURSAL, IP) VALUES (1, 2, '192.0.2.1'), (1, 1, '192.0.2.3'), (1, 1, '192.0.2.2'), (2, 1, '192.0.2.9');")
+        Assert.Equal("192.0.2.2|1|1;192.0.2.3|1|1;192.0.2.1|2|1", Filas(r.DsRecorrerCodigo(1)))
+    End Sub
+
+    <Fact>
+    Public Sub DsRecorrerDescripcion_DaLaPcConSuSucursal()
+        Dim r = Nueva("INSERT INTO PC VALUES (1, '192.0.2.1', 7, 1, 'PC1  ', 'Caja', NULL), (2, '192.0.2.1', 7, 1, 'PC9', 'Otra', NULL);" &
+                      "INSERT INTO SUCURSAL VALUES (1, 1, 'Central', '001');")
+        Assert.Equal("192.0.2.1|PC1|Caja|1|Central|001", Filas(r.DsRecorrerDescripcion(1, "192.0.2.1", 1)))
+    End Sub
+End Class
