@@ -61,4 +61,39 @@ Public Class RangoComprobanteTests
                       "INSERT INTO SUCURSAL VALUES (1, 1, 'Central', '001');")
         Assert.Equal("192.0.2.1|PC1|Caja|1|Central|001", Filas(r.DsRecorrerDescripcion(1, "192.0.2.1", 1)))
     End Sub
+
+    ''' <summary>Branches 1 to 3 of company 1, one of company 2, and ranges of both; type 99 does not exist.</summary>
+    Private Const Rangos = "INSERT INTO SUCURSAL VALUES (1, 1, 'Central', '001'), (2, 1, 'Norte', '002'), (3, 1, 'Sur', '003'), (9, 2, 'Otra', '009');" &
+        "INSERT INTO TIPOCOMPROBANTE VALUES (1, '01', 'Factura'), (2, '05', 'Nota de credito');" &
+        "INSERT INTO RANGOSACTIVOS VALUES (10, 1, 1, 1, '192.0.2.1', 'Epson ', 1, 500, 20, '001', '12345678', '2027-03-31', 1)," &
+        " (11, 1, 1, 2, '192.0.2.1', NULL, 1, 100, 0, NULL, NULL, NULL, 0), (12, 1, 1, 99, '192.0.2.1', NULL, 1, 9, 0, NULL, NULL, NULL, 1)," &
+        " (13, 1, 2, 1, '192.0.2.2', NULL, 1, 9, 0, NULL, NULL, NULL, 1), (20, 2, 9, 1, '192.0.2.9', NULL, 1, 9, 0, NULL, NULL, NULL, 1);"
+
+    <Fact>
+    Public Sub DsRecorrerCodigoRANGOSACTIVOS_ListaTodasLasSucursales()
+        Assert.Equal("1;2;3", Filas(Nueva(Rangos).DsRecorrerCodigoRANGOSACTIVOS(1)))
+    End Sub
+
+    <Fact>
+    Public Sub recorrer_RANGOSACTIVOS_DaUnaFilaPorRango()
+        Assert.Equal("1;1;1;2", Filas(Nueva(Rangos).recorrer_RANGOSACTIVOS(1)))
+    End Sub
+
+    <Fact>
+    Public Sub DsRecorrerDescripcionRANGOSACTIVOS_DaLaSucursalPorCadaRango()
+        Assert.Equal("1|Central|001;1|Central|001;1|Central|001", Filas(Nueva(Rangos).DsRecorrerDescripcionRANGOSACTIVOS(1, 1)))
+    End Sub
+
+    <Fact>
+    Public Sub PANTALLA_RANGOS_MuestraLosRangosDeLaSucursal()
+        Dim dt = Nueva(Rangos).PANTALLA_RANGOS(1, 1)
+        dt.DefaultView.Sort = "CODRANGO"
+        Assert.Equal("1|01|Factura|Epson|1|500|20|Central|1|001|192.0.2.1|001|12345678|31/03/2027|SI|10;" &
+                     "2|05|Nota de credito||1|100|0|Central|1|001|192.0.2.1||||NO|11", Filas(dt.DefaultView.ToTable()))
+    End Sub
+
+    <Fact>
+    Public Sub DsRecorrerDescripcionRANGOSACTIVOS_BUSCAR_DaLaSucursalDelRango()
+        Assert.Equal("2|Norte|002", Filas(Nueva(Rangos).DsRecorrerDescripcionRANGOSACTIVOS_BUSCAR(13, 1)))
+    End Sub
 End Class
