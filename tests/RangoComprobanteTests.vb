@@ -96,4 +96,33 @@ Public Class RangoComprobanteTests
     Public Sub DsRecorrerDescripcionRANGOSACTIVOS_BUSCAR_DaLaSucursalDelRango()
         Assert.Equal("2|Norte|002", Filas(Nueva(Rangos).DsRecorrerDescripcionRANGOSACTIVOS_BUSCAR(13, 1)))
     End Sub
+
+    ''' <summary>Suppliers 1 and 2 of company 1 hold stamps (2 twice, with no APELLIDO), 3 none; 9 is of company 2.</summary>
+    Private Const Proveedores = "INSERT INTO PROVEEDOR VALUES (1, 1, '80001', 'Ana ', 'Gomez  '), (2, 1, '80002', 'Luis', NULL)," &
+        " (3, 1, '80003', 'Sin', 'Timbre'), (9, 2, '80009', 'Otra', 'Empresa');" &
+        "INSERT INTO PROVEEDORTIMBRADO VALUES (1, 1), (2, 1), (2, 1), (9, 2);"
+
+    <Fact>
+    Public Sub DsRecorrerCodigoPROVEEDORTIMBRADO_ListaTodosLosProveedores()
+        Assert.Equal("1;2;3", Filas(Nueva(Proveedores).DsRecorrerCodigoPROVEEDORTIMBRADO(1)))
+    End Sub
+
+    <Fact>
+    Public Sub recorrer_PROVEEDORTIMBRADO_DaUnaFilaPorTimbrado()
+        Assert.Equal("1;2;2", Filas(Nueva(Proveedores).recorrer_PROVEEDORTIMBRADO(1)))
+    End Sub
+
+    <Fact>
+    Public Sub DsRecorrerDescripcionPROVEEDORTIMBRADO_UneNombreYApellido()
+        Dim r = Nueva(Proveedores)
+        Assert.Equal("1|Ana Gomez|80001", Filas(r.DsRecorrerDescripcionPROVEEDORTIMBRADO(1, 1)))
+        Dim dt = r.DsRecorrerDescripcionPROVEEDORTIMBRADO(2, 1)
+        Assert.Equal("2||80002;2||80002", Filas(dt))
+        Assert.True(IsDBNull(dt.Rows(0)("APELLIDO")))
+    End Sub
+
+    <Fact>
+    Public Sub DsRecorrerDescripcionPROVEEDORTIMBRADO_BUSCAR_DaElApellido()
+        Assert.Equal("1|Gomez|80001", Filas(Nueva(Proveedores).DsRecorrerDescripcionPROVEEDORTIMBRADO_BUSCAR(1, 1)))
+    End Sub
 End Class
