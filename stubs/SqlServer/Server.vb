@@ -41,7 +41,7 @@ Public Class Server
     End Function
 
     Private Function Abrir() As SqliteConnection
-        Dim db As New SqliteConnection("Data Source=" & archivo)
+        Dim db As New SqliteConnection("Data Source=" & archivo & ";Pooling=False")
         db.Open()
         Return db
     End Function
