@@ -63,9 +63,9 @@ Public Class RangoComprobante
                 ' The name matches the one given to BeginTransaction, so the whole transaction is
                 ' rolled back.
                 myTrans.Rollback("InsertarPc")
-            Catch ex1 As SqlException
-                ' Only a SqlException from the rollback is caught; any other exception type leaves
-                ' the method instead of returning False. Both branches return False.
+            Catch ex1 As Exception
+                ' Any exception from the rollback is caught, such as InvalidOperationException once a
+                ' broken connection has ended the transaction. Both branches return False.
                 If (Not (myTrans.Connection Is Nothing)) Then
                     Return False
                 End If
@@ -102,7 +102,7 @@ Public Class RangoComprobante
 
             Try
                 myTrans.Rollback("EliminarPc")
-            Catch ex1 As SqlException
+            Catch ex1 As Exception
                 If (Not (myTrans.Connection Is Nothing)) Then
                     Return False
                 End If
@@ -140,7 +140,7 @@ Public Class RangoComprobante
 
             Try
                 myTrans.Rollback("ModificarPc")
-            Catch ex1 As SqlException
+            Catch ex1 As Exception
                 If (Not (myTrans.Connection Is Nothing)) Then
                     Return False
                 End If
@@ -166,10 +166,11 @@ Public Class RangoComprobante
             cmd.CommandText = sql
             cmd.Connection = sqlc
             da = New SqlDataAdapter(cmd)
-            ' Errors are swallowed, so an empty table means either no rows or a failed query. This
-            ' applies to every listing method below.
+            ' A failed query is raised to the caller after the connection is closed, so an empty
+            ' table means no rows. This applies to every listing method below.
             da.Fill(dtCodigo)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -192,6 +193,7 @@ Public Class RangoComprobante
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -218,6 +220,7 @@ Public Class RangoComprobante
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -243,6 +246,7 @@ Public Class RangoComprobante
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -267,6 +271,7 @@ Public Class RangoComprobante
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -282,7 +287,7 @@ Public Class RangoComprobante
         sql = ""
         ' Style 103 gives dd/mm/yyyy, which fills exactly VARCHAR(10). ACTIVO 1 shows 'SI'; any
         ' other value, NULL included, shows 'NO'. Each scalar subquery must return at most one
-        ' row, or the query fails and the table comes back empty. There is no ORDER BY, so row
+        ' row, or the query fails with an error. There is no ORDER BY, so row
         ' order is unspecified. The inner join omits ranges whose CODCOMPROBANTE has no
         ' TIPOCOMPROBANTE row.
         sql = "SELECT ISNULL(RA.CODCOMPROBANTE,0) AS CODCOMPROBANTE, RTRIM(T.NUMTIPOCOMPRO) AS NUMTIPOCOMPRO," _
@@ -301,6 +306,7 @@ Public Class RangoComprobante
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -326,6 +332,7 @@ Public Class RangoComprobante
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -354,6 +361,7 @@ Public Class RangoComprobante
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -376,6 +384,7 @@ Public Class RangoComprobante
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -401,6 +410,7 @@ Public Class RangoComprobante
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -426,6 +436,7 @@ Public Class RangoComprobante
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
